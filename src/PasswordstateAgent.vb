@@ -24,6 +24,10 @@ Imports PasswordstateAgent.Passwordstate
 Public Class PasswordstateAgent
     Inherits System.ServiceProcess.ServiceBase
 
+    Public Sub New()
+        InitializeComponent()
+    End Sub
+
     Protected Overrides Sub OnStart(ByVal args() As String)
 
         Try
@@ -69,10 +73,10 @@ Public Class PasswordstateAgent
             ServicePointManager.ServerCertificateValidationCallback = Function(sender As Object, certificate As X509Certificate, chain As X509Chain, policyErrors As SslPolicyErrors) policyErrors = SslPolicyErrors.None
 
             ' Strips the executable's file name from its full path, e.g.
-            ' "C:\Agent\PasswordstateAgent.exe" becomes "C:\Agent". The match is case-sensitive,
-            ' so a renamed executable leaves the full path in place. AgentFolder is set before the
-            ' first log entry and before any path under it is built.
-            GlobalSettings.AgentFolder = System.Reflection.Assembly.GetEntryAssembly().Location.ToString().Replace("\PasswordstateAgent.exe", "")
+            ' "C:\Agent\PasswordstateAgent.exe" becomes "C:\Agent", whichever separator the host
+            ' uses. AgentFolder is set before the first log entry and before any path under it is
+            ' built.
+            GlobalSettings.AgentFolder = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetEntryAssembly().Location)
 
             Common.AddLogging("General", "Passwordstate Agent Started")
 
