@@ -154,6 +154,8 @@ Public Class AgentSite
         Next
         File.WriteAllText(Path.Combine(Folder, "PasswordstateAgent.exe.config"), "<configuration><appSettings>" & String.Concat(Settings.Select(Function(s) "<add key=""" & s.Key & """ value=""" & s.Value & """ />")) & "</appSettings></configuration>")
 
+        ' A killed service leaves its lock file behind, and mono-service won't start beside one.
+        File.Delete(Path.Combine(Folder, "service.lock"))
         Dim startInfo As New ProcessStartInfo("mono-service", "-l:service.lock --no-daemon PasswordstateAgent.exe")
         startInfo.WorkingDirectory = Folder
         startInfo.UseShellExecute = False
@@ -163,7 +165,7 @@ Public Class AgentSite
                 Thread.Sleep(250)
             End While
             Thread.Sleep(1000)
-            service.Kill()
+            If Not service.HasExited Then service.Kill()
             service.WaitForExit()
         End Using
         Return Log("General")
