@@ -168,14 +168,17 @@ Public Class JobTests
     <Fact>
     Public Sub AccountDiscovery_PostsOneRowForEachAccountTheScriptFinds()
         Using site As New AgentSite()
-            site.Serve("remoteagent/discoveryscripts", {New With {.ScriptID = 1, .ScriptName = "Discover Linux and Mac Accounts", .Script = "'[{""UserName"":""root""},{""UserName"":""deploy""}]'"}})
+            site.Serve("remoteagent/discoveryscripts", {New With {.ScriptID = 1, .ScriptName = "Discover Linux and Mac Accounts", .Script = "'[{""UserName"":""root""},{""UserName"":""port[RemoteConnectionPort]""}]'"}})
             TableMaintenance.RefreshDiscoveryScriptsTable(True)
+            Dim served As JArray = site.Served("remoteagent/hosts")
+            served.Add(JObject.FromObject(New With {.HostID = 3, .HostName = "db02.corp.test", .HostType = "Linux", .OperatingSystem = "Ubuntu", .DatabaseServerType = "", .SQLInstanceName = "", .DatabasePortNumber = "", .RemoteConnectionType = "SSH", .RemoteConnectionPortNumber = "2222", .Tag = "", .DiscoveryJobID = 0}))
+            site.Serve("remoteagent/hosts", served)
             site.Serve("remoteagentdiscovery/discoveryjobs", {DiscoveryJob("JobType", "Linux And Mac Accounts", "JobName", "Linux", "OperatingSystems", "Ubuntu", "PasswordList", "Linux")})
 
             site.Fire("DiscoveryTimer_Elapsed")
 
             Dim accounts As DataTable = site.ReceivedRows("remoteagentdiscovery/accountdiscovery")
-            Assert.Equal({"root", "deploy"}, accounts.Rows.Cast(Of DataRow).Select(Function(r) r("UserName").ToString()).ToArray())
+            Assert.Equal({"root", "port22", "root", "port2222"}, accounts.Rows.Cast(Of DataRow).Select(Function(r) r("UserName").ToString()).ToArray())
             Assert.Equal("root on db01", accounts.Rows(0)("NewTitle"))
             Assert.Equal("3", accounts.Rows(0)("AccountTypeID"))
             Assert.Equal("2", accounts.Rows(0)("HostID"))

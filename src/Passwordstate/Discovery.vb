@@ -769,11 +769,12 @@ Public Class Discovery
                 Script = Replace(Script, "[ODPNETFolder]", EscapeSingleQuotes(GlobalSettings.ODPNETFolder)) 'BugFix #409
 
                 For Each dr As Data.DataRow In Hosts.Rows
-                    Script = Replace(Script, "[DatabasePort]", EscapeSingleQuotes(dr("DatabasePortNumber").ToString))
-                    Script = Replace(Script, "[SQLInstanceName]", EscapeSingleQuotes(dr("SQLInstanceName").ToString))
-                    Script = Replace(Script, "[RemoteConnectionPort]", EscapeSingleQuotes(dr("RemoteConnectionPortNumber").ToString))
-                    Script = Replace(Script, "[OperatingSystem]", EscapeSingleQuotes(dr("OperatingSystem").ToString))
-                    Script = Replace(Script, "[ServiceName]", EscapeSingleQuotes(dr("SQLInstanceName").ToString))
+                    ' Each host gets its own copy, so the next host's values find the tokens again.
+                    Dim HostScript As String = Replace(Script, "[DatabasePort]", EscapeSingleQuotes(dr("DatabasePortNumber").ToString))
+                    HostScript = Replace(HostScript, "[SQLInstanceName]", EscapeSingleQuotes(dr("SQLInstanceName").ToString))
+                    HostScript = Replace(HostScript, "[RemoteConnectionPort]", EscapeSingleQuotes(dr("RemoteConnectionPortNumber").ToString))
+                    HostScript = Replace(HostScript, "[OperatingSystem]", EscapeSingleQuotes(dr("OperatingSystem").ToString))
+                    HostScript = Replace(HostScript, "[ServiceName]", EscapeSingleQuotes(dr("SQLInstanceName").ToString))
 
                     Dim AccountTypeID As String = ""
                     ' The left side is the host's operating system text and the right side is the
@@ -846,7 +847,7 @@ Public Class Discovery
                         AccountTypeID = QueryAccountTypeIDByAccountType(InbuiltAccountTypes, "SonicWALL")
                     End If
 
-                    AccountDiscoveryResults = QueryHostForAccountDiscovery(dr("HostID").ToString, dr("HostName").ToString, dr("OperatingSystem").ToString, Title, Description, Script, PasswordList, TreePath, AccountTypeID)
+                    AccountDiscoveryResults = QueryHostForAccountDiscovery(dr("HostID").ToString, dr("HostName").ToString, dr("OperatingSystem").ToString, Title, Description, HostScript, PasswordList, TreePath, AccountTypeID)
                     For Each dr2 As Data.DataRow In AccountDiscoveryResults.Rows
                         ' Rows with no user are kept only when Results mentions a failure, so
                         ' per-host errors still reach the server.
