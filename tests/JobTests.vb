@@ -42,10 +42,13 @@ Public Class JobTests
             site.Fire("ForceAgentPollTimer_Elapsed")
             Assert.Contains("Finished Forced Agent Poll Process.", site.Log("General"))
 
-            ' What the poll's RefreshTables asks for, past the licence check.
+            ' What the poll's RefreshTables asks for, past the licence check, right after a second
+            ' start on the filled database.
+            TableMaintenance.CheckTableData()
             site.Serve("remoteagent/hosts", {Row("HostType DatabaseServerType SQLInstanceName DatabasePortNumber RemoteConnectionType RemoteConnectionPortNumber Tag", "HostID", 9, "HostName", "new01", "OperatingSystem", "Ubuntu", "DiscoveryJobID", 0)})
             TableMaintenance.AgentPoll_RefreshTables()
             Assert.Equal("new01", site.Query("SELECT HostName FROM Hosts").Rows.Cast(Of DataRow).Single()(0))
+            Assert.DoesNotContain("database is locked", site.Log("General"))
             Assert.Single(site.Received("remoteagent/tablerefreshcomplete"))
             Assert.False(GlobalSettings.TableRefreshInProgress)
         End Using

@@ -863,6 +863,7 @@ Public Class TableMaintenance
                 ' Reaching this line means the SELECT compiled, which requires ScriptConditions to
                 ' exist. No rows are read.
                 TablesExist = True
+                reader.Close()
             End Using
         Catch ex As Exception
 
