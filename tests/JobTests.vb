@@ -150,7 +150,7 @@ Public Class JobTests
         End Using
     End Sub
 
-    Private Shared Function HostsJob() As Dictionary(Of String, Object)
+    Friend Shared Function HostsJob() As Dictionary(Of String, Object)
         Return DiscoveryJob("JobType", "Hosts", "JobName", "Servers", "FQDN", AgentSite.DirectoryHost, "OperatingSystems", "Windows Server 2016:Ubuntu",
                             "PrivilegedAccountUserName", AgentSite.DirectoryAdmin, "PrivilegedAccountPassword", AgentSite.DirectoryPassword)
     End Function

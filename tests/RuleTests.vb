@@ -74,6 +74,20 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub HostDiscovery_JudgesEachComputersLastLogonOnItsOwn()
+        Using site As New AgentSite()
+            Dim job = JobTests.HostsJob()
+            job("OperatingSystems") = "Windows 10"
+            job("LastLogon") = "2024-06-01"
+            site.Serve("remoteagentdiscovery/discoveryjobs", {job})
+            site.Fire("DiscoveryTimer_Elapsed")
+
+            ' The directory returns IDLE01 (logged on in 2012) before NEVER01 (never logged on).
+            Assert.Equal("never01.corp.test", site.ReceivedRows("remoteagentdiscovery/hostdiscovery").Rows.Cast(Of DataRow).Single()("HostName"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub DependencyDiscovery_ClassifiesLocalAndDomainAccounts()
         Using site As New AgentSite(FillTables:=False)
             Dim found As String = "[{""UserName"":"".\\backup"",""DependencyType"":""Scheduled Task"",""DependencyName"":""a""}," &

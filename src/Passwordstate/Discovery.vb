@@ -1210,6 +1210,7 @@ Public Class Discovery
 
                 Using rootResults As System.DirectoryServices.SearchResultCollection = rootCollection.FindAll()
                     For Each result As Object In rootResults
+                        validLastLogon = True
 
                         hostName = result.GetDirectoryEntry().Name.ToString
                         ' The "CN=" prefix is removed from the entry name, so "CN=WEB01" becomes
