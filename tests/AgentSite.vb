@@ -115,7 +115,10 @@ Public Class AgentSite
 
     ''' <summary>The rows of the last post to a path.</summary>
     Public Function ReceivedRows(Name As String) As DataTable
-        Return JsonConvert.DeserializeObject(Of DataTable)(Received(Name).Last()("Data").ToString())
+        Dim posts As List(Of JObject) = Received(Name)
+        ' When nothing came, the agent's logs say why.
+        If posts.Count = 0 Then Throw New InvalidOperationException("Nothing was posted to " & Name & "." & vbLf & String.Join(vbLf, Directory.GetFiles(Path.Combine(Folder, "logs")).Select(Function(f) File.ReadAllText(f))))
+        Return JsonConvert.DeserializeObject(Of DataTable)(posts.Last()("Data").ToString())
     End Function
 
     Public Function Log(LogType As String) As String
