@@ -1,3 +1,4 @@
+Imports System.Reflection
 Imports System.Threading.Tasks
 
 ''' <summary>
@@ -6,22 +7,32 @@ Imports System.Threading.Tasks
 Public Class RuleTests
 
     <Fact>
-    Public Sub Crypto_RoundTripsInBothModesAndAWrongKeyDoesNot()
-        For Each mode As String In {"False", "True"}
-            GlobalSettings.FIPSMode = mode
-            GlobalSettings.EncryptionKey = Crypto.ToHexBytes(AgentSite.InTransitKey)
-            Dim cipher As String = Crypto.ToHexString(Crypto.AES_Encrypt("[{""Password"":""Ünïcode-Pass""}]"))
-            Assert.Equal("[{""Password"":""Ünïcode-Pass""}]", Crypto.AES_Decrypt(Crypto.ToHexBytes(cipher)))
+    Public Sub Crypto_RoundTripsInBothModesUnderAnyCodePageAndAWrongKeyDoesNot()
+        ' Encoding.Default is the host's ANSI code page: the one-byte one set up here, then UTF-8.
+        Dim codePage As FieldInfo = GetType(Text.Encoding).GetField("defaultEncoding", BindingFlags.NonPublic Or BindingFlags.Static)
+        Dim hostCodePage As Object = codePage.GetValue(Nothing)
+        Try
+            For Each ansi As Object In {hostCodePage, Text.Encoding.UTF8}
+                codePage.SetValue(Nothing, ansi)
+                For Each mode As String In {"False", "True"}
+                    GlobalSettings.FIPSMode = mode
+                    GlobalSettings.EncryptionKey = Crypto.ToHexBytes(AgentSite.InTransitKey)
+                    Dim cipher As String = Crypto.ToHexString(Crypto.AES_Encrypt("[{""Password"":""Ünïcode-Pass""}]"))
+                    Assert.Equal("[{""Password"":""Ünïcode-Pass""}]", Crypto.AES_Decrypt(Crypto.ToHexBytes(cipher)))
 
-            GlobalSettings.EncryptionKey = Crypto.ToHexBytes(New String("7"c, 64))
-            Dim decrypted As String = Nothing
-            Try
-                decrypted = Crypto.AES_Decrypt(Crypto.ToHexBytes(cipher))
-            Catch ex As Security.Cryptography.CryptographicException
-            End Try
-            Assert.NotEqual("[{""Password"":""Ünïcode-Pass""}]", decrypted)
-        Next
-        GlobalSettings.FIPSMode = "False"
+                    GlobalSettings.EncryptionKey = Crypto.ToHexBytes(New String("7"c, 64))
+                    Dim decrypted As String = Nothing
+                    Try
+                        decrypted = Crypto.AES_Decrypt(Crypto.ToHexBytes(cipher))
+                    Catch ex As Security.Cryptography.CryptographicException
+                    End Try
+                    Assert.NotEqual("[{""Password"":""Ünïcode-Pass""}]", decrypted)
+                Next
+            Next
+        Finally
+            codePage.SetValue(Nothing, hostCodePage)
+            GlobalSettings.FIPSMode = "False"
+        End Try
     End Sub
 
     <Fact>

@@ -127,14 +127,14 @@ Namespace Passwordstate
                     myenc.KeySize = 256
                     myenc.BlockSize = 256
 
-                    Dim FullString As String = Encoding.Default.GetString(myByte)
-                    Dim tempIV As String = Right(FullString, 32)
-                    Dim tempEncryptedString As String = Left(FullString, FullString.Length - 32)
+                    ' The ciphertext is followed by the 32-byte IV (see AES_Encrypt); both are
+                    ' split off as bytes, which no text encoding may alter.
+                    Dim tempIV As Byte() = myByte.Skip(myByte.Length - 32).ToArray()
 
-                    Dim myByte2 As Byte() = Encoding.Default.GetBytes(tempEncryptedString)
+                    Dim myByte2 As Byte() = myByte.Take(myByte.Length - 32).ToArray()
 
                     myenc.Key = EncryptionKey
-                    myenc.IV = Encoding.Default.GetBytes(tempIV)
+                    myenc.IV = tempIV
 
                     DecryptedString = decryptStringFromBytes_AES(myByte2, myenc.Key, myenc.IV)
 
@@ -143,27 +143,25 @@ Namespace Passwordstate
                     tempIV = Nothing
                 Else
 
-                    Dim myenc As New AesCryptoServiceProvider
-                    myenc.BlockSize = 128
-                    myenc.KeySize = 256
-                    myenc.Key = EncryptionKey
-                    myenc.Mode = CipherMode.CBC
-                    myenc.Padding = PaddingMode.PKCS7
+                    ' The ciphertext is followed by the 16-byte IV, split off as bytes.
+                    Dim tempIV As Byte() = myByte.Skip(myByte.Length - 16).ToArray()
 
-                    Dim tempString As String = Encoding.Default.GetString(myByte)
-                    Dim tempIV As String = Right(tempString, 16)
-                    myenc.IV = Encoding.Default.GetBytes(tempIV)
+                    Using myenc As New AesCryptoServiceProvider
+                        myenc.BlockSize = 128
+                        myenc.KeySize = 256
+                        myenc.Key = EncryptionKey
+                        myenc.Mode = CipherMode.CBC
+                        myenc.Padding = PaddingMode.PKCS7
+                        myenc.IV = tempIV
 
-                    Dim strEncryptedString As String = Left(tempString, tempString.Length - 16)
-                    myByte = Encoding.Default.GetBytes(strEncryptedString)
+                        myByte = myByte.Take(myByte.Length - 16).ToArray()
 
-                    Using transform As ICryptoTransform = myenc.CreateDecryptor()
-                        Dim plainText As Byte() = transform.TransformFinalBlock(myByte, 0, myByte.Length)
-                        DecryptedString = Encoding.Default.GetString(plainText)
+                        Using transform As ICryptoTransform = myenc.CreateDecryptor()
+                            Dim plainText As Byte() = transform.TransformFinalBlock(myByte, 0, myByte.Length)
+                            DecryptedString = Encoding.Default.GetString(plainText)
+                        End Using
                     End Using
 
-                    myenc.Dispose()
-                    myenc = Nothing
                     myByte = Nothing
                     tempIV = Nothing
                 End If
