@@ -288,6 +288,11 @@ Public Class JobTests
 
             Assert.Contains("API Call error for QueryHostHeartbeats = NotFound", site.Received("remoteagenterror").Single()("Data").ToString())
             Assert.False(GlobalSettings.HostHeartbeatInProgress)
+
+            ' With no logs folder to write to, the error still reaches the server.
+            Directory.Delete(Path.Combine(site.Folder, "logs"), True)
+            site.Fire("HostHeartbeatTimer_Elapsed")
+            Assert.Equal(2, site.Received("remoteagenterror").Count)
         End Using
     End Sub
 

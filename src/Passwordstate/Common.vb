@@ -19,7 +19,9 @@ Public Class Common
             End Using
 
         Catch ex As Exception
-            AddLogging("General", "An error has occurred executing the call 'WriteLogFile' - " & ex.Message & "&stacktrace=" & ex.StackTrace)
+            ' A failure to write the General log itself is not logged again: the same write would
+            ' fail the same way and recurse without end.
+            If LogFileType <> "General" Then AddLogging("General", "An error has occurred executing the call 'WriteLogFile' - " & ex.Message & "&stacktrace=" & ex.StackTrace)
         End Try
     End Sub
 
