@@ -225,6 +225,12 @@ Public Class JobTests
             Discovery.ProcessHostsDiscoveryJob("1", True, "RDP", "3389", "Servers", "", "Hosts", 0, AgentSite.DirectoryHost, "Windows Server 2016", "", AgentSite.DirectoryAdmin, AgentSite.DirectoryPassword, True)
             Assert.Equal("web01.corp.test", site.Query("SELECT HostName FROM HostDiscoveryResults").Rows.Cast(Of DataRow).Single()(0))
 
+            ' A discovery poll that can't reach the server keeps the stored job. Its error report
+            ' fails too and leaves the handler, as a timer would swallow it.
+            Try
+                site.Fire("DiscoveryTimer_Elapsed")
+            Catch ex As Exception
+            End Try
             site.Fire("Process_Timer_Elapsed")
             Assert.True(site.Agent.HostDiscoveryRetryTimer.Enabled)
             site.Agent.HostDiscoveryRetryTimer.Stop()

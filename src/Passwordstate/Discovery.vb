@@ -85,16 +85,16 @@ Public Class Discovery
                 GlobalSettings.DiscoveryInProgress = False
                 AddLogging("Discovery", "Finished querying for any new Discovery Jobs.")
             Else
-                ' The tracked job ID is released so the next poll can run jobs again.
-                DiscoveryJobTracking.DiscoveryJobID = "0"
+                ' The tracked job ID is kept: it belongs to results stored offline, which the
+                ' discovery retry timers still have to send.
                 GlobalSettings.DiscoveryInProgress = False
                 AddLogging("Discovery", "API Call error for QueryDiscoveryJobs = " & response.StatusCode.ToString & ", " & response.ReasonPhrase.ToString)
                 ReportErrorBackToAPI("API Call error for QueryDiscoveryJobs = " & response.StatusCode.ToString & ", " & response.ReasonPhrase.ToString)
+                response.Dispose()
+                client.Dispose()
             End If
         Catch ex As Exception
-            ' The tracked job ID is released here too. Otherwise one failed run would keep every
-            ' later job from passing the "0" check.
-            DiscoveryJobTracking.DiscoveryJobID = "0"
+            ' The tracked job ID is kept here too; a job that fails releases it in its own Catch.
             GlobalSettings.DiscoveryInProgress = False
             LogHTTPException("QueryDiscoveryJobs", ex, False)
         End Try
