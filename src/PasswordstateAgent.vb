@@ -107,10 +107,15 @@ Public Class PasswordstateAgent
 
                 If APIAlive() Then
                     ' PerformAgentPoll can clear OkayToProccess again (inactive subscription,
-                    ' maintenance mode, build mismatch), which keeps the timers below from
-                    ' starting.
+                    ' maintenance mode, build mismatch, a failed poll), which keeps the timers
+                    ' below from starting; PollRetryTimer then polls again and starts them once a
+                    ' poll allows processing.
                     PerformAgentPoll()
                     Common.AddLogging("General", "Finished Agent Poll Process.")
+                    If GlobalSettings.OkayToProccess = False Then
+                        PollRetryTimer.Enabled = True
+                        PollRetryTimer.Start()
+                    End If
                 Else
 
                     Common.AddLogging("General", "It appears the API is not currently contactable. Starting retry timer.")
