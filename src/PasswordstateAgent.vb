@@ -863,7 +863,7 @@ Public Class PasswordstateAgent
             End If
 
         Catch ex As Exception
-            GlobalSettings.DiscoveryInProgress = False
+            GlobalSettings.AccountHeartbeatInProgress = False
             Common.LogHTTPException("AccountHeartbeatTimer_Elapsed", ex, True)
 
         End Try
@@ -897,7 +897,7 @@ Public Class PasswordstateAgent
             End If
 
         Catch ex As Exception
-            GlobalSettings.DiscoveryInProgress = False
+            GlobalSettings.HostHeartbeatInProgress = False
             Common.LogHTTPException("HostHeartbeatTimer_Elapsed", ex, True)
 
         End Try
@@ -931,7 +931,7 @@ Public Class PasswordstateAgent
             End If
 
         Catch ex As Exception
-            GlobalSettings.DiscoveryInProgress = False
+            GlobalSettings.PasswordResetInProgress = False
             Common.LogHTTPException("PasswordResetTimer_Elapsed", ex, True)
 
         End Try

@@ -85,7 +85,6 @@ Public Class Heartbeats
                         ' empty. The account gets no result row, and the loop goes on with the
                         ' next entry.
                         If ValidationScript = "" Then
-                            GlobalSettings.AccountHeartbeatInProgress = False
                             Common.AddLogging("Heartbeat", "API Call error for QueryAccountHeartbeats - Validation Script not found. Please Refresh all Remote Tables for the Site Location with SiteID = '" & GlobalSettings.SiteID & "'.")
                             Common.ReportErrorBackToAPI("API Call error for QueryAccountHeartbeats - Validation Script not found. Please Refresh all Remote Tables for the Site Location with SiteID = '" & GlobalSettings.SiteID & "'.")
 
