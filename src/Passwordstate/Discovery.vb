@@ -136,6 +136,7 @@ Public Class Discovery
             If PasswordListID = "0" Then
                 AddLogging("Discovery", "The Password List previously associated with the Discovery Job '" & JobName & "' has been deleted, preventing this Discovery Jobs from executing.")
                 ReportErrorBackToAPI("The Password List previously associated with the Discovery Job '" & JobName & "' has been deleted, preventing this Discovery Jobs from executing.")
+                Exit Sub
             End If
 
             ' Placeholders are filled by plain text substitution. The quoting around each value is
@@ -372,6 +373,7 @@ Public Class Discovery
             If PasswordListID = "0" Then
                 AddLogging("Discovery", "The Password List previously associated with the Discovery Job '" & JobName & "' has been deleted, preventing this Discovery Jobs from executing.")
                 ReportErrorBackToAPI("The Password List previously associated with the Discovery Job '" & JobName & "' has been deleted, preventing this Discovery Jobs from executing.")
+                Exit Sub
             End If
 
             If Hosts.Rows.Count > 0 Then
@@ -720,6 +722,7 @@ Public Class Discovery
             If PasswordListID = "0" Then
                 AddLogging("Discovery", "The Password List previously associated with the Discovery Job '" & JobName & "' has been deleted, preventing this Discovery Jobs from executing.")
                 ReportErrorBackToAPI("The Password List previously associated with the Discovery Job '" & JobName & "' has been deleted, preventing this Discovery Jobs from executing.")
+                Exit Sub
             End If
 
             If Hosts.Rows.Count > 0 Then
