@@ -526,9 +526,9 @@ Public Class Discovery
             ElseIf Not Left(output.ToLower, 1) = "[" Then
                 ' We could do with a little more help here when we get some of these kind of failures. Updating this for WinRM Setup - Support call #240
                 If output.ToString = "" Then
-                    DependencyData.Rows.Add("0", HostName, "", "", "", AccountTypeID, "", "Failure: There was not output returned from the execution of the PowerShell script.")
+                    DependencyData.Rows.Add("0", HostName, "", "", "", "", "", AccountTypeID, "", "", "", "Failure: There was not output returned from the execution of the PowerShell script.")
                 Else
-                    DependencyData.Rows.Add("0", HostName, "", "", "", AccountTypeID, "", "Failure: " & output.ToString)
+                    DependencyData.Rows.Add("0", HostName, "", "", "", "", "", AccountTypeID, "", "", "", "Failure: " & output.ToString)
                 End If
             Else
                 DependencyData.Rows.Add(HostID, HostName, "", "", "", "", "", "", "", "", "", output.ToString)
