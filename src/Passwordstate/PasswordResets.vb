@@ -492,7 +492,9 @@ Public Class PasswordResets
                         If Results.Contains("target of an invocation") Then
                             Results = "It appears the Privileged Account Credential being used for this reset does not have sufficient privileges to change the password. Please refer to the KB Article section Password Resets -> Known Errors in the Help Menu -> User Manual for more information."
                             ResetResultsDataTable.Rows.Add(Row("ResetTaskQueueID").ToString, ElapsedTime.ToString + " seconds", "Failure", Row("ScriptName").ToString, Results, "0", "", "0", False, "", "", Row("Dependencies").ToString)
-                        ElseIf Results.Contains("target of an invocation") Then
+                        ElseIf Results.Contains("Object reference not set to an instance of an object") Then
+                            ' A search that found no account leaves objResults Nothing in
+                            ' SynchronizeAccount, and GetDirectoryEntry on it fails with this text.
                             Results = "It appears the Active Directory account called " + Row("UserName").ToString + " for domain " + Row("FQDN").ToString + "  may not exist in Active Directory anymore."
                             ResetResultsDataTable.Rows.Add(Row("ResetTaskQueueID").ToString, ElapsedTime.ToString + " seconds", "Failure", Row("ScriptName").ToString, Results, "0", "", "0", False, "", "", Row("Dependencies").ToString)
                         Else
