@@ -50,9 +50,9 @@ Public Class TableMaintenance
                 Build8835_CreateTables()
             End If
 
-            ' Only DiscoveryScripts is counted. EmptyTable is False on this path, so the other
-            ' tables are not cleared, and the downloaded rows are added to whatever they already
-            ' hold.
+            ' Only DiscoveryScripts is counted. EmptyTable is True on this path too, so tables
+            ' that already hold rows (when the server sends no discovery scripts) are replaced,
+            ' not added to.
             If RecordCount = 0 Then
 
                 ' A refresh that fails clears this flag in its own error path. The remaining
@@ -60,16 +60,16 @@ Public Class TableMaintenance
                 ' the last one.
                 GlobalSettings.TableRefreshInProgress = True
 
-                RefreshHostsTable(False)
-                RefreshScriptsTable(False)
-                RefreshValidationScriptsTable(False)
-                RefreshDiscoveryScriptsTable(False)
-                RefreshAccountTypesTable(False)
-                RefreshHostTypesTable(False)
-                RefreshOperatingSystemsTable(False)
-                RefreshDiscoveryOUsTable(False)
-                RefreshScriptCommandsTable(False)
-                RefreshScriptConditionsTable(False)
+                RefreshHostsTable(True)
+                RefreshScriptsTable(True)
+                RefreshValidationScriptsTable(True)
+                RefreshDiscoveryScriptsTable(True)
+                RefreshAccountTypesTable(True)
+                RefreshHostTypesTable(True)
+                RefreshOperatingSystemsTable(True)
+                RefreshDiscoveryOUsTable(True)
+                RefreshScriptCommandsTable(True)
+                RefreshScriptConditionsTable(True)
 
                 GlobalSettings.TableRefreshInProgress = False
             End If
@@ -363,7 +363,7 @@ Public Class TableMaintenance
     ''' <summary>
     ''' Downloads DiscoveryScripts, the one table CheckTableData counts. If a download with zero
     ''' rows arrives while EmptyTable is True, this table is left empty. The next CheckTableData
-    ''' then refills every table with EmptyTable False, without clearing them first.
+    ''' then refills every table, clearing each one first.
     ''' </summary>
     Public Shared Sub RefreshDiscoveryScriptsTable(EmptyTable As Boolean)
 
