@@ -720,7 +720,7 @@ Public Class Common
                 db.Dispose()
             End Using
         Catch ex As Exception
-
+            AddLogging("General", "An error has occurred executing the call 'QuerySystemSettings' - " & ex.Message & "&stacktrace=" & ex.StackTrace)
         End Try
 
     End Sub
