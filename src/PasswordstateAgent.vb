@@ -477,8 +477,7 @@ Public Class PasswordstateAgent
 
                 End If
 
-                ' These disposals run only on the OK path, and an exception before them skips
-                ' them.
+                ' An exception before these disposals skips them.
                 message.Dispose()
                 httpClient.Dispose()
                 dt.Dispose()
@@ -486,6 +485,8 @@ Public Class PasswordstateAgent
             Else
                 Common.AddLogging("General", "API Call error for DeleteSessionRecordingFiles = " & message.StatusCode.ToString() & ", " & message.ReasonPhrase.ToString())
                 Common.ReportErrorBackToAPI("API Call error for DeleteSessionRecordingFiles = " & message.StatusCode.ToString() & ", " & message.ReasonPhrase.ToString())
+                message.Dispose()
+                httpClient.Dispose()
             End If
 
         Catch ex As Exception
@@ -786,6 +787,8 @@ Public Class PasswordstateAgent
                     Common.AddLogging("General", "API Call error for PerformAgentPoll = " & message.StatusCode.ToString() & ", " & message.ReasonPhrase.ToString())
                     Common.ReportErrorBackToAPI("API Call error for PerformAgentPoll = " & message.StatusCode.ToString() & ", " & message.ReasonPhrase.ToString())
                 End If
+                message.Dispose()
+                httpClient.Dispose()
 
             End If
 

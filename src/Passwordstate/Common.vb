@@ -76,12 +76,12 @@ Public Class Common
 
         Dim sc As StringContent = New StringContent(JsonConvert.SerializeObject(AgentPostResults), System.Text.Encoding.UTF8, "application/json")
 
-        Dim myHttpClient As HttpClient = New HttpClient()
-        myHttpClient.DefaultRequestHeaders.Add("APIChecksum", GlobalSettings.APIChecksum)
-        ' The post blocks until the server answers. The response is not examined, and a failed
-        ' request throws to the caller, since nothing here catches it.
-        Dim response = myHttpClient.PostAsync(url, sc).Result
-        myHttpClient.Dispose()
+        Using myHttpClient As HttpClient = New HttpClient()
+            myHttpClient.DefaultRequestHeaders.Add("APIChecksum", GlobalSettings.APIChecksum)
+            ' The post blocks until the server answers. The response is not examined, and a failed
+            ' request throws to the caller, since nothing here catches it.
+            Dim response = myHttpClient.PostAsync(url, sc).Result
+        End Using
     End Sub
 
     Public Shared Function QueryDiscoveryOUs(DiscoveryJobID As String) As DataTable

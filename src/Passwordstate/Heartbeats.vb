@@ -440,33 +440,34 @@ Public Class Heartbeats
 
                 If Not retValue Then
 
-                    Dim pingSender As New System.Net.NetworkInformation.Ping()
-                    ' A VB array bound is the upper index, so the buffer holds PingPacketSize + 1
-                    ' bytes.
-                    Dim buffer As Byte() = New Byte(CInt(GlobalSettings.PingPacketSize)) {}
+                    Using pingSender As New System.Net.NetworkInformation.Ping()
+                        ' A VB array bound is the upper index, so the buffer holds PingPacketSize + 1
+                        ' bytes.
+                        Dim buffer As Byte() = New Byte(CInt(GlobalSettings.PingPacketSize)) {}
 
-                    ' HBPingTimeout is in milliseconds. PingOptions sets TTL to 600 and allows
-                    ' fragmentation.
-                    Dim reply As System.Net.NetworkInformation.PingReply = pingSender.Send(ip, CInt(GlobalSettings.HBPingTimeout), buffer, New System.Net.NetworkInformation.PingOptions(600, False))
+                        ' HBPingTimeout is in milliseconds. PingOptions sets TTL to 600 and allows
+                        ' fragmentation.
+                        Dim reply As System.Net.NetworkInformation.PingReply = pingSender.Send(ip, CInt(GlobalSettings.HBPingTimeout), buffer, New System.Net.NetworkInformation.PingOptions(600, False))
 
-                    If Not reply Is Nothing Then
-                        Select Case (reply.Status)
+                        If Not reply Is Nothing Then
+                            Select Case (reply.Status)
 
-                            ' Reply Successful
-                            Case System.Net.NetworkInformation.IPStatus.Success
-                                retValue = True
+                                ' Reply Successful
+                                Case System.Net.NetworkInformation.IPStatus.Success
+                                    retValue = True
 
-                            ' Reply Timed Out
-                            Case System.Net.NetworkInformation.IPStatus.TimedOut
-                                retValue = False
+                                ' Reply Timed Out
+                                Case System.Net.NetworkInformation.IPStatus.TimedOut
+                                    retValue = False
 
-                            ' All other reply issues
-                            Case Else
-                                retValue = False
-                        End Select
-                    Else
-                        retValue = False
-                    End If
+                                ' All other reply issues
+                                Case Else
+                                    retValue = False
+                            End Select
+                        Else
+                            retValue = False
+                        End If
+                    End Using
 
 
                 End If
@@ -495,17 +496,19 @@ Public Class Heartbeats
 
         Try
 
-            Dim tcpClient As System.Net.Sockets.TcpClient = New System.Net.Sockets.TcpClient
-            Dim result = tcpClient.BeginConnect(HostName, CInt(RemoteConnectionPort), Nothing, Nothing)
-            Dim success = result.AsyncWaitHandle.WaitOne(TimeSpan.FromMilliseconds(CDbl(GlobalSettings.HBOpenPortTimeout)))
+            Using tcpClient As System.Net.Sockets.TcpClient = New System.Net.Sockets.TcpClient
+                Dim result = tcpClient.BeginConnect(HostName, CInt(RemoteConnectionPort), Nothing, Nothing)
+                Dim success = result.AsyncWaitHandle.WaitOne(TimeSpan.FromMilliseconds(CDbl(GlobalSettings.HBOpenPortTimeout)))
 
-            ' On timeout, the pending connect is not ended here.
-            If Not success Then
-                retValue = False
-            Else
-                tcpClient.EndConnect(result)
-                retValue = True
-            End If
+                ' On timeout, the pending connect is not ended here; closing the client at the end
+                ' of the Using abandons it.
+                If Not success Then
+                    retValue = False
+                Else
+                    tcpClient.EndConnect(result)
+                    retValue = True
+                End If
+            End Using
 
         Catch ex As Exception
             retValue = False

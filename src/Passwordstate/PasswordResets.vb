@@ -160,10 +160,9 @@ Public Class PasswordResets
 
                             End While
 
-                            SQLiteDataReader.Dispose()
-                            SQLiteCommand.Dispose()
-
                         End If
+                        SQLiteDataReader.Dispose()
+                        SQLiteCommand.Dispose()
 
                     End Using
 
@@ -380,6 +379,8 @@ Public Class PasswordResets
                 GlobalSettings.PasswordResetInProgress = False
                 Common.AddLogging("PasswordResets", "API Call error for QueryPasswordResets = " + response.StatusCode.ToString + ", " + response.ReasonPhrase.ToString)
                 Common.ReportErrorBackToAPI("API Call error for QueryPasswordResets = " + response.StatusCode.ToString + ", " + response.ReasonPhrase.ToString)
+                response.Dispose()
+                client.Dispose()
 
             End If
 
@@ -798,10 +799,9 @@ Public Class PasswordResets
 
                 End While
 
-                SQLiteDataReader.Dispose()
-                SQLiteCommand.Dispose()
-
             End If
+            SQLiteDataReader.Dispose()
+            SQLiteCommand.Dispose()
 
         End Using
 
@@ -835,10 +835,9 @@ Public Class PasswordResets
 
                 End While
 
-                SQLiteDataReader.Dispose()
-                SQLiteCommand.Dispose()
-
             End If
+            SQLiteDataReader.Dispose()
+            SQLiteCommand.Dispose()
 
         End Using
 

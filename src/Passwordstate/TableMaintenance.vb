@@ -210,6 +210,8 @@ Public Class TableMaintenance
                 GlobalSettings.TableRefreshInProgress = False
                 Common.AddLogging("General", "API Call error for RefresHostsTable = " & response.StatusCode.ToString + ", " + response.ReasonPhrase.ToString)
                 Common.ReportErrorBackToAPI("API Call error for RefresHostsTable = " & response.StatusCode.ToString + ", " + response.ReasonPhrase.ToString)
+                response.Dispose()
+                client.Dispose()
             End If
 
         Catch ex As Exception
@@ -283,6 +285,8 @@ Public Class TableMaintenance
                 GlobalSettings.TableRefreshInProgress = False
                 Common.AddLogging("General", "API Call error for RefreshScriptsTable = " & response.StatusCode.ToString + ", " + response.ReasonPhrase.ToString)
                 Common.ReportErrorBackToAPI("API Call error for RefreshScriptsTable = " & response.StatusCode.ToString + ", " + response.ReasonPhrase.ToString)
+                response.Dispose()
+                client.Dispose()
             End If
 
         Catch ex As Exception
@@ -352,6 +356,8 @@ Public Class TableMaintenance
                 GlobalSettings.TableRefreshInProgress = False
                 Common.AddLogging("General", "API Call error for RefreshValidationScriptsTable = " & response.StatusCode.ToString + ", " + response.ReasonPhrase.ToString)
                 Common.ReportErrorBackToAPI("API Call error for RefreshValidationScriptsTable = " & response.StatusCode.ToString + ", " + response.ReasonPhrase.ToString)
+                response.Dispose()
+                client.Dispose()
             End If
 
         Catch ex As Exception
@@ -417,6 +423,8 @@ Public Class TableMaintenance
                 GlobalSettings.TableRefreshInProgress = False
                 Common.AddLogging("General", "API Call error for RefreshDiscoveryScriptsTable = " & response.StatusCode.ToString + ", " + response.ReasonPhrase.ToString)
                 Common.ReportErrorBackToAPI("API Call error for RefreshDiscoveryScriptsTable = " & response.StatusCode.ToString + ", " + response.ReasonPhrase.ToString)
+                response.Dispose()
+                client.Dispose()
             End If
 
         Catch ex As Exception
@@ -479,6 +487,8 @@ Public Class TableMaintenance
                 GlobalSettings.TableRefreshInProgress = False
                 Common.AddLogging("General", "API Call error for RefreshAccountTypesTable = " & response.StatusCode.ToString + ", " + response.ReasonPhrase.ToString)
                 Common.ReportErrorBackToAPI("API Call error for RefreshAccountTypesTable = " & response.StatusCode.ToString + ", " + response.ReasonPhrase.ToString)
+                response.Dispose()
+                client.Dispose()
             End If
 
         Catch ex As Exception
@@ -541,6 +551,8 @@ Public Class TableMaintenance
                 GlobalSettings.TableRefreshInProgress = False
                 Common.AddLogging("General", "API Call error for RefreshHostTypesTable = " & response.StatusCode.ToString + ", " + response.ReasonPhrase.ToString)
                 Common.ReportErrorBackToAPI("API Call error for RefreshHostTypesTable = " & response.StatusCode.ToString + ", " + response.ReasonPhrase.ToString)
+                response.Dispose()
+                client.Dispose()
             End If
 
         Catch ex As Exception
@@ -606,6 +618,8 @@ Public Class TableMaintenance
                 GlobalSettings.TableRefreshInProgress = False
                 Common.AddLogging("General", "API Call error for RefreshOperatingSystemsTable = " & response.StatusCode.ToString + ", " + response.ReasonPhrase.ToString)
                 Common.ReportErrorBackToAPI("API Call error for RefreshOperatingSystemsTable = " & response.StatusCode.ToString + ", " + response.ReasonPhrase.ToString)
+                response.Dispose()
+                client.Dispose()
             End If
 
         Catch ex As Exception
@@ -672,6 +686,8 @@ Public Class TableMaintenance
                 GlobalSettings.TableRefreshInProgress = False
                 Common.AddLogging("General", "API Call error for RefreshDiscoveryOUsTable = " & response.StatusCode.ToString + ", " + response.ReasonPhrase.ToString)
                 Common.ReportErrorBackToAPI("API Call error for RefreshDiscoveryOUsTable = " & response.StatusCode.ToString + ", " + response.ReasonPhrase.ToString)
+                response.Dispose()
+                client.Dispose()
             End If
 
         Catch ex As Exception
@@ -744,6 +760,8 @@ Public Class TableMaintenance
                 GlobalSettings.TableRefreshInProgress = False
                 Common.AddLogging("General", "API Call error for RefreshScriptCommandsTable = " & response.StatusCode.ToString + ", " + response.ReasonPhrase.ToString)
                 Common.ReportErrorBackToAPI("API Call error for RefreshScriptCommandsTable = " & response.StatusCode.ToString + ", " + response.ReasonPhrase.ToString)
+                response.Dispose()
+                client.Dispose()
             End If
 
         Catch ex As Exception
@@ -812,6 +830,8 @@ Public Class TableMaintenance
                 GlobalSettings.TableRefreshInProgress = False
                 Common.AddLogging("General", "API Call error for RefreshScriptConditionsTable = " & response.StatusCode.ToString + ", " + response.ReasonPhrase.ToString)
                 Common.ReportErrorBackToAPI("API Call error for RefreshScriptConditionsTable = " & response.StatusCode.ToString + ", " + response.ReasonPhrase.ToString)
+                response.Dispose()
+                client.Dispose()
             End If
 
         Catch ex As Exception
@@ -864,6 +884,7 @@ Public Class TableMaintenance
                 ' exist. No rows are read.
                 TablesExist = True
                 reader.Close()
+                SQLCommand.Dispose()
             End Using
         Catch ex As Exception
 
