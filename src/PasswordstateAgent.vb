@@ -617,7 +617,7 @@ Public Class PasswordstateAgent
 
             Else
 
-                If Not URL.ToString().ToString().ToLower().Contains("agentapi.hosting.example") Then
+                If Not URL.ToLower().Contains("agentapi.hosting.example") Then
                     URL = URL.TrimEnd("/"c) + "/api"
                 Else
                     URL = URL.TrimEnd("/"c)

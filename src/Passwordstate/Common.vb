@@ -12,7 +12,7 @@ Public Class Common
         Try
             ' One file per log type per day, for example General_yyyyMMdd.log. Opening with True
             ' appends, so repeated calls on the same day add to one file.
-            Dim LogFileName As String = LogFileType & "_" & Date.Now.ToString("yyyyMMdd").ToString & ".log"
+            Dim LogFileName As String = LogFileType & "_" & Date.Now.ToString("yyyyMMdd") & ".log"
 
             Using sw As System.IO.StreamWriter = New System.IO.StreamWriter(GlobalSettings.AgentFolder & "\logs\" & LogFileName, True)
                 sw.WriteLine(Now() & " - " & Message)
@@ -108,7 +108,7 @@ Public Class Common
                 While db_reader_DiscoveryOUs.Read()
                     ' Both values are returned as strings. A NULL column becomes "" because
                     ' DBNull.ToString returns an empty string.
-                    DiscoveryOUs.Rows.Add(CType(db_reader_DiscoveryOUs("ADOU"), Object).ToString, CType(db_reader_DiscoveryOUs("RecurseChildOUs"), Object).ToString)
+                    DiscoveryOUs.Rows.Add(db_reader_DiscoveryOUs("ADOU").ToString, db_reader_DiscoveryOUs("RecurseChildOUs").ToString)
                 End While
             End If
             db_reader_DiscoveryOUs.Dispose()
@@ -174,7 +174,7 @@ Public Class Common
             ' match.
             If db_reader.HasRows Then
                 While db_reader.Read()
-                    ScriptName = CType(db_reader("ScriptName"), Object).ToString
+                    ScriptName = db_reader("ScriptName").ToString
                 End While
                 db_reader.Dispose()
                 db_command.Dispose()
@@ -205,7 +205,7 @@ Public Class Common
             ' when none match.
             If db_reader.HasRows Then
                 While db_reader.Read()
-                    Script = CType(db_reader("Script"), Object).ToString()
+                    Script = db_reader("Script").ToString()
                 End While
                 db_reader.Dispose()
                 db_command.Dispose()
@@ -333,7 +333,7 @@ Public Class Common
 
             If db_reader.HasRows Then
                 While db_reader.Read()
-                    WindowsHosts.Rows.Add(db_reader("HostID"), CType(db_reader("HostName"), Object).ToString, CType(db_reader("OperatingSystem"), Object).ToString, CType(db_reader("DatabasePortNumber"), Object).ToString, CType(db_reader("SQLInstanceName"), Object).ToString, CType(db_reader("RemoteConnectionPortNumber"), Object).ToString)
+                    WindowsHosts.Rows.Add(db_reader("HostID"), db_reader("HostName").ToString, db_reader("OperatingSystem").ToString, db_reader("DatabasePortNumber").ToString, db_reader("SQLInstanceName").ToString, db_reader("RemoteConnectionPortNumber").ToString)
                 End While
             End If
         End Using
@@ -431,7 +431,7 @@ Public Class Common
             If db_reader_HostDiscoveryResults.HasRows Then
                 While db_reader_HostDiscoveryResults.Read()
                     ' Every column is stored as a string, and NULL values become "".
-                    HostsDiscoveryResults.Rows.Add(CType(db_reader_HostDiscoveryResults("HostName"), Object).ToString, CType(db_reader_HostDiscoveryResults("OperatingSystem"), Object).ToString, CType(db_reader_HostDiscoveryResults("Tag"), Object).ToString, CType(db_reader_HostDiscoveryResults("HostType"), Object).ToString, CType(db_reader_HostDiscoveryResults("Status"), Object).ToString)
+                    HostsDiscoveryResults.Rows.Add(db_reader_HostDiscoveryResults("HostName").ToString, db_reader_HostDiscoveryResults("OperatingSystem").ToString, db_reader_HostDiscoveryResults("Tag").ToString, db_reader_HostDiscoveryResults("HostType").ToString, db_reader_HostDiscoveryResults("Status").ToString)
                 End While
             End If
             db_reader_HostDiscoveryResults.Dispose()
@@ -469,7 +469,7 @@ Public Class Common
 
             If db_reader_AccountDiscoveryResults.HasRows Then
                 While db_reader_AccountDiscoveryResults.Read()
-                    AccountDiscoveryResults.Rows.Add(CType(db_reader_AccountDiscoveryResults("HostID"), Object).ToString, CType(db_reader_AccountDiscoveryResults("HostName"), Object).ToString, CType(db_reader_AccountDiscoveryResults("OperatingSystem"), Object).ToString, CType(db_reader_AccountDiscoveryResults("UserName"), Object).ToString, CType(db_reader_AccountDiscoveryResults("NewTitle"), Object).ToString, CType(db_reader_AccountDiscoveryResults("AccountTypeID"), Object).ToString, CType(db_reader_AccountDiscoveryResults("NewDescription"), Object).ToString, CType(db_reader_AccountDiscoveryResults("Results"), Object).ToString)
+                    AccountDiscoveryResults.Rows.Add(db_reader_AccountDiscoveryResults("HostID").ToString, db_reader_AccountDiscoveryResults("HostName").ToString, db_reader_AccountDiscoveryResults("OperatingSystem").ToString, db_reader_AccountDiscoveryResults("UserName").ToString, db_reader_AccountDiscoveryResults("NewTitle").ToString, db_reader_AccountDiscoveryResults("AccountTypeID").ToString, db_reader_AccountDiscoveryResults("NewDescription").ToString, db_reader_AccountDiscoveryResults("Results").ToString)
                 End While
             End If
             db_reader_AccountDiscoveryResults.Dispose()
@@ -512,7 +512,7 @@ Public Class Common
 
             If db_reader_ResetResults.HasRows Then
                 While db_reader_ResetResults.Read()
-                    ResetResults.Rows.Add(CType(db_reader_ResetResults("ResetTaskQueueID"), Object).ToString, CType(db_reader_ResetResults("ExecutionTime"), Object).ToString, CType(db_reader_ResetResults("Outcome"), Object).ToString, CType(db_reader_ResetResults("ScriptName"), Object).ToString, CType(db_reader_ResetResults("ScriptResults"), Object).ToString, CType(db_reader_ResetResults("HostID"), Object).ToString, CType(db_reader_ResetResults("HostName"), Object).ToString, CType(db_reader_ResetResults("TaskID"), Object).ToString, CType(db_reader_ResetResults("Dependency"), Object).ToString, CType(db_reader_ResetResults("DependencyType"), Object).ToString, CType(db_reader_ResetResults("DependencyName"), Object).ToString, CType(db_reader_ResetResults("DependencyCount"), Object).ToString)
+                    ResetResults.Rows.Add(db_reader_ResetResults("ResetTaskQueueID").ToString, db_reader_ResetResults("ExecutionTime").ToString, db_reader_ResetResults("Outcome").ToString, db_reader_ResetResults("ScriptName").ToString, db_reader_ResetResults("ScriptResults").ToString, db_reader_ResetResults("HostID").ToString, db_reader_ResetResults("HostName").ToString, db_reader_ResetResults("TaskID").ToString, db_reader_ResetResults("Dependency").ToString, db_reader_ResetResults("DependencyType").ToString, db_reader_ResetResults("DependencyName").ToString, db_reader_ResetResults("DependencyCount").ToString)
                 End While
             End If
             db_reader_ResetResults.Dispose()
@@ -545,7 +545,7 @@ Public Class Common
 
             If db_reader_ValidationScripts.HasRows Then
                 While db_reader_ValidationScripts.Read()
-                    ValidationScripts.Rows.Add(CType(db_reader_ValidationScripts("ScriptID"), Object).ToString, CType(db_reader_ValidationScripts("Script"), Object).ToString, CType(db_reader_ValidationScripts("Inbuilt"), Object).ToString)
+                    ValidationScripts.Rows.Add(db_reader_ValidationScripts("ScriptID").ToString, db_reader_ValidationScripts("Script").ToString, db_reader_ValidationScripts("Inbuilt").ToString)
                 End While
             End If
             db_reader_ValidationScripts.Dispose()
@@ -587,7 +587,7 @@ Public Class Common
 
             If db_reader_DependencyDiscoveryResults.HasRows Then
                 While db_reader_DependencyDiscoveryResults.Read()
-                    DependencyDiscoveryResults.Rows.Add(CType(db_reader_DependencyDiscoveryResults("HostID"), Object).ToString, CType(db_reader_DependencyDiscoveryResults("HostName"), Object).ToString, CType(db_reader_DependencyDiscoveryResults("OperatingSystem"), Object).ToString, CType(db_reader_DependencyDiscoveryResults("UserName"), Object).ToString, CType(db_reader_DependencyDiscoveryResults("NewTitle"), Object).ToString, CType(db_reader_DependencyDiscoveryResults("NewDescription"), Object).ToString, CType(db_reader_DependencyDiscoveryResults("AccountType"), Object).ToString, CType(db_reader_DependencyDiscoveryResults("AccountTypeID"), Object).ToString, CType(db_reader_DependencyDiscoveryResults("ValidationScriptID"), Object).ToString, CType(db_reader_DependencyDiscoveryResults("DependencyType"), Object).ToString, CType(db_reader_DependencyDiscoveryResults("DependencyName"), Object).ToString, CType(db_reader_DependencyDiscoveryResults("Results"), Object).ToString)
+                    DependencyDiscoveryResults.Rows.Add(db_reader_DependencyDiscoveryResults("HostID").ToString, db_reader_DependencyDiscoveryResults("HostName").ToString, db_reader_DependencyDiscoveryResults("OperatingSystem").ToString, db_reader_DependencyDiscoveryResults("UserName").ToString, db_reader_DependencyDiscoveryResults("NewTitle").ToString, db_reader_DependencyDiscoveryResults("NewDescription").ToString, db_reader_DependencyDiscoveryResults("AccountType").ToString, db_reader_DependencyDiscoveryResults("AccountTypeID").ToString, db_reader_DependencyDiscoveryResults("ValidationScriptID").ToString, db_reader_DependencyDiscoveryResults("DependencyType").ToString, db_reader_DependencyDiscoveryResults("DependencyName").ToString, db_reader_DependencyDiscoveryResults("Results").ToString)
                 End While
             End If
             db_reader_DependencyDiscoveryResults.Dispose()
@@ -638,7 +638,7 @@ Public Class Common
 
             If db_reader_OperatingSystems.HasRows Then
                 While db_reader_OperatingSystems.Read()
-                    OperatingSystems.Rows.Add(db_reader_OperatingSystems("HostID"), CType(db_reader_OperatingSystems("HostName"), Object).ToString, CType(db_reader_OperatingSystems("OperatingSystem"), Object).ToString, CType(db_reader_OperatingSystems("Tag"), Object).ToString, CType(db_reader_OperatingSystems("DiscoveryJobID"), Object).ToString)
+                    OperatingSystems.Rows.Add(db_reader_OperatingSystems("HostID"), db_reader_OperatingSystems("HostName").ToString, db_reader_OperatingSystems("OperatingSystem").ToString, db_reader_OperatingSystems("Tag").ToString, db_reader_OperatingSystems("DiscoveryJobID").ToString)
                 End While
                 db_reader_OperatingSystems.Dispose()
                 db_command_OperatingSystems.Dispose()
@@ -711,7 +711,7 @@ Public Class Common
                 ' AgentUpgradeBuildNo.
                 If db_reader.HasRows Then
                     While db_reader.Read()
-                        GlobalSettings.AgentUpgradeBuildNo = CType(db_reader("AgentUpgradeBuildNo"), Object).ToString
+                        GlobalSettings.AgentUpgradeBuildNo = db_reader("AgentUpgradeBuildNo").ToString
                     End While
                 End If
                 db_reader.Dispose()

@@ -334,18 +334,18 @@ Public Class PasswordResets
                                     Dim SQLiteCommand As SQLiteCommand = New SQLiteCommand(SQLiteConnection)
 
                                     SQLiteCommand.CommandText = SQL
-                                    SQLiteCommand.Parameters.AddWithValue("ResetTaskQueueID", CStr(row("ResetTaskQueueID").ToString)) ' Convert to string as numbers can be very long
-                                    SQLiteCommand.Parameters.AddWithValue("ExecutionTime", CStr(row("ExecutionTime").ToString))
-                                    SQLiteCommand.Parameters.AddWithValue("Outcome", CStr(row("Outcome").ToString))
-                                    SQLiteCommand.Parameters.AddWithValue("ScriptName", CStr(row("ScriptName").ToString))
-                                    SQLiteCommand.Parameters.AddWithValue("ScriptResults", CStr(row("ScriptResults").ToString))
-                                    SQLiteCommand.Parameters.AddWithValue("HostID", CStr(row("HostID").ToString))
-                                    SQLiteCommand.Parameters.AddWithValue("HostName", CStr(row("HostName").ToString))
-                                    SQLiteCommand.Parameters.AddWithValue("TaskID", CStr(row("TaskID").ToString))
-                                    SQLiteCommand.Parameters.AddWithValue("Dependency", CStr(row("Dependency").ToString))
-                                    SQLiteCommand.Parameters.AddWithValue("DependencyType", CStr(row("DependencyType").ToString))
-                                    SQLiteCommand.Parameters.AddWithValue("DependencyName", CStr(row("DependencyName").ToString))
-                                    SQLiteCommand.Parameters.AddWithValue("DependencyCount", CStr(row("DependencyCount").ToString))
+                                    SQLiteCommand.Parameters.AddWithValue("ResetTaskQueueID", row("ResetTaskQueueID").ToString) ' Convert to string as numbers can be very long
+                                    SQLiteCommand.Parameters.AddWithValue("ExecutionTime", row("ExecutionTime").ToString)
+                                    SQLiteCommand.Parameters.AddWithValue("Outcome", row("Outcome").ToString)
+                                    SQLiteCommand.Parameters.AddWithValue("ScriptName", row("ScriptName").ToString)
+                                    SQLiteCommand.Parameters.AddWithValue("ScriptResults", row("ScriptResults").ToString)
+                                    SQLiteCommand.Parameters.AddWithValue("HostID", row("HostID").ToString)
+                                    SQLiteCommand.Parameters.AddWithValue("HostName", row("HostName").ToString)
+                                    SQLiteCommand.Parameters.AddWithValue("TaskID", row("TaskID").ToString)
+                                    SQLiteCommand.Parameters.AddWithValue("Dependency", row("Dependency").ToString)
+                                    SQLiteCommand.Parameters.AddWithValue("DependencyType", row("DependencyType").ToString)
+                                    SQLiteCommand.Parameters.AddWithValue("DependencyName", row("DependencyName").ToString)
+                                    SQLiteCommand.Parameters.AddWithValue("DependencyCount", row("DependencyCount").ToString)
 
                                     SQLiteConnection.Open()
                                     SQLiteCommand.ExecuteNonQuery()
@@ -788,7 +788,7 @@ Public Class PasswordResets
             Dim SQLiteCommand As SQLiteCommand = New SQLiteCommand(SQL, SQLiteConnection)
             ' A ScriptID with no rows leaves these lists empty, so the tokens are replaced with
             ' "".
-            SQLiteCommand.Parameters.AddWithValue("ScriptID", CStr(ScriptID))
+            SQLiteCommand.Parameters.AddWithValue("ScriptID", ScriptID)
 
             Dim SQLiteDataReader As SQLiteDataReader = SQLiteCommand.ExecuteReader()
 
@@ -818,7 +818,7 @@ Public Class PasswordResets
             SQL += "ORDER BY ResultsType DESC, ResultsMatch"
 
             Dim SQLiteCommand As SQLiteCommand = New SQLiteCommand(SQL, SQLiteConnection)
-            SQLiteCommand.Parameters.AddWithValue("ScriptID", CStr(ScriptID))
+            SQLiteCommand.Parameters.AddWithValue("ScriptID", ScriptID)
 
             Dim SQLiteDataReader As SQLiteDataReader = SQLiteCommand.ExecuteReader()
 
