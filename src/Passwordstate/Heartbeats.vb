@@ -476,8 +476,7 @@ Public Class Heartbeats
                 retValue = False
             End Try
 
-            ' This only advances loopCount by one; the Math.Max result is discarded.
-            Math.Max(Threading.Interlocked.Increment(loopCount), loopCount - 1)
+            loopCount += 1
 
         End While
 
