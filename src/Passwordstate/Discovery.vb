@@ -1178,9 +1178,9 @@ Public Class Discovery
         Dim path As String = ""
         Dim myHostType As String = ""
 
-        Dim LDAPProtocol As Integer = 1
+        Dim AuthenticationType As System.DirectoryServices.AuthenticationTypes = System.DirectoryServices.AuthenticationTypes.Secure
         If LDAP.ToString = "False" Then
-            LDAPProtocol = 2
+            AuthenticationType = System.DirectoryServices.AuthenticationTypes.SecureSocketsLayer
             FQDN &= ":636"
         End If
 
@@ -1191,7 +1191,7 @@ Public Class Discovery
             path = "LDAP://" & FQDN
         End If
 
-        Using rootEntry As New System.DirectoryServices.DirectoryEntry(path, PrivilegedAccountUserName, PrivilegedAccountPassword, CInt(LDAPProtocol))
+        Using rootEntry As New System.DirectoryServices.DirectoryEntry(path, PrivilegedAccountUserName, PrivilegedAccountPassword, AuthenticationType)
             Using rootCollection As New System.DirectoryServices.DirectorySearcher(rootEntry)
                 ' A SizeLimit of 0 with a PageSize makes the searcher page through results 1000 at
                 ' a time. OUs holding more computers than the server returns in one query

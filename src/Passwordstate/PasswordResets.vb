@@ -604,20 +604,19 @@ Public Class PasswordResets
 
         Dim ReturnMessage As String = "Success"
 
-        Dim AuthenticationType As Integer = 1
+        Dim AuthenticationType As AuthenticationTypes = AuthenticationTypes.Secure
         Try
 
-            ' When LDAP is False the bind uses AuthenticationTypes value 2 (SecureSocketsLayer) on
-            ' port 636, so "corp.example" becomes "corp.example:636". Otherwise value 1 (Secure)
-            ' is used on the default port.
+            ' When LDAP is False the bind uses SecureSocketsLayer on port 636, so "corp.example"
+            ' becomes "corp.example:636". Otherwise Secure is used on the default port.
             If LDAP.ToString = "False" Then
-                AuthenticationType = 2
+                AuthenticationType = AuthenticationTypes.SecureSocketsLayer
                 FQDN = FQDN + ":636"
             End If
 
             ' The path names the domain or server directly, so the bind goes to whatever FQDN
             ' resolves to.
-            Using adsEntry As DirectoryEntry = New DirectoryEntry("LDAP://" & FQDN, PrivilegedAccountUserName, PrivilegedAccountPassword, CType(AuthenticationType, System.DirectoryServices.AuthenticationTypes))
+            Using adsEntry As DirectoryEntry = New DirectoryEntry("LDAP://" & FQDN, PrivilegedAccountUserName, PrivilegedAccountPassword, AuthenticationType)
 
                 Dim objSearcher As System.DirectoryServices.DirectorySearcher = New System.DirectoryServices.DirectorySearcher(adsEntry)
 
@@ -637,7 +636,7 @@ Public Class PasswordResets
                 Dim DirectoryEntry As DirectoryEntry = objResults.GetDirectoryEntry
                 ' The found entry is given the same authentication type as the search, so
                 ' SetPassword binds the same way.
-                DirectoryEntry.AuthenticationType = CType(AuthenticationType, System.DirectoryServices.AuthenticationTypes)
+                DirectoryEntry.AuthenticationType = AuthenticationType
 
                 Dim params = New Object() {NewPassword}
                 ' SetPassword needs no old password, so the privileged credential itself must hold
