@@ -89,7 +89,6 @@ Public Class Common
 
         Dim DiscoveryOUs As DataTable = New DataTable
 
-        DiscoveryOUs = New DataTable
         DiscoveryOUs.Columns.Add("ADOU")
         DiscoveryOUs.Columns.Add("RecurseChildOUs")
 
@@ -126,7 +125,6 @@ Public Class Common
 
         Dim AccountTypes As DataTable = New DataTable
 
-        AccountTypes = New DataTable
         AccountTypes.Columns.Add("AccountTypeID")
         ' Every row of AccountTypes is returned. QueryAccountTypeIDByAccountType looks up IDs in
         ' this table by name.
@@ -412,7 +410,6 @@ Public Class Common
 
         Dim HostsDiscoveryResults As DataTable = New DataTable
 
-        HostsDiscoveryResults = New DataTable
         HostsDiscoveryResults.Columns.Add("HostName")
         HostsDiscoveryResults.Columns.Add("OperatingSystem")
         HostsDiscoveryResults.Columns.Add("Tag")
@@ -448,7 +445,6 @@ Public Class Common
 
         Dim AccountDiscoveryResults As DataTable = New DataTable
 
-        AccountDiscoveryResults = New DataTable
         AccountDiscoveryResults.Columns.Add("HostID")
         AccountDiscoveryResults.Columns.Add("HostName")
         AccountDiscoveryResults.Columns.Add("OperatingSystem")
@@ -529,7 +525,6 @@ Public Class Common
 
         Dim ValidationScripts As DataTable = New DataTable
 
-        ValidationScripts = New DataTable
         ValidationScripts.Columns.Add("ScriptID")
         ValidationScripts.Columns.Add("Script")
         ValidationScripts.Columns.Add("Inbuilt")
@@ -562,7 +557,6 @@ Public Class Common
 
         Dim DependencyDiscoveryResults As DataTable = New DataTable
 
-        DependencyDiscoveryResults = New DataTable
         DependencyDiscoveryResults.Columns.Add("HostID")
         DependencyDiscoveryResults.Columns.Add("HostName")
         DependencyDiscoveryResults.Columns.Add("OperatingSystem")
@@ -619,7 +613,6 @@ Public Class Common
 
         Dim OperatingSystems As DataTable = New DataTable
 
-        OperatingSystems = New DataTable
         OperatingSystems.Columns.Add("HostID")
         OperatingSystems.Columns.Add("HostName")
         OperatingSystems.Columns.Add("OperatingSystem")
@@ -658,7 +651,6 @@ Public Class Common
 
         Dim OperatingSystems As DataTable = New DataTable
 
-        OperatingSystems = New DataTable
         OperatingSystems.Columns.Add("OperatingSystemID").DataType = GetType(Integer)
         OperatingSystems.Columns.Add("OperatingSystem")
         OperatingSystems.Columns.Add("HostTypeID").DataType = GetType(Integer)

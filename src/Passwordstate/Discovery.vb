@@ -111,7 +111,6 @@ Public Class Discovery
         Dim StartTime As Integer = 0
         Dim Results As New Data.DataTable
 
-        Results = New Data.DataTable
         Results.Columns.Add("HostID")
         Results.Columns.Add("HostName")
         Results.Columns.Add("OperatingSystem")
@@ -121,8 +120,7 @@ Public Class Discovery
         Results.Columns.Add("NewDescription")
         Results.Columns.Add("Results")
 
-        Dim InbuiltAccountTypes As New Data.DataTable
-        InbuiltAccountTypes = QueryInbuiltAccountTypes()
+        Dim InbuiltAccountTypes As Data.DataTable = QueryInbuiltAccountTypes()
 
         Try
             StartTime = Environment.TickCount ' work out how long this all takes
@@ -263,7 +261,6 @@ Public Class Discovery
         'Set up table for containing the Hosts to potentailly be processed
         Dim Results As New Data.DataTable
 
-        Results = New Data.DataTable
         Results.Columns.Add("HostID")
         Results.Columns.Add("HostName")
         Results.Columns.Add("OperatingSystem")
@@ -323,12 +320,10 @@ Public Class Discovery
         Dim StartTime As Integer = 0
         Dim Hosts, DependencyData, DependencyDiscoveryResults As New Data.DataTable
 
-        Hosts = New Data.DataTable
         Hosts.Columns.Add("HostID").DataType = GetType(Integer)
         Hosts.Columns.Add("HostName")
         Hosts.Columns.Add("OperatingSystem")
 
-        DependencyData = New Data.DataTable
         DependencyData.Columns.Add("HostID")
         DependencyData.Columns.Add("HostName")
         DependencyData.Columns.Add("OperatingSystem")
@@ -342,7 +337,6 @@ Public Class Discovery
         DependencyData.Columns.Add("DependencyName")
         DependencyData.Columns.Add("Results")
 
-        DependencyDiscoveryResults = New Data.DataTable
         DependencyDiscoveryResults.Columns.Add("HostID")
         DependencyDiscoveryResults.Columns.Add("HostName")
         DependencyDiscoveryResults.Columns.Add("OperatingSystem")
@@ -496,7 +490,6 @@ Public Class Discovery
         'Set up table for containing the Hosts to potentailly be processed
         Dim DependencyData As New Data.DataTable
 
-        DependencyData = New Data.DataTable
         DependencyData.Columns.Add("HostID")
         DependencyData.Columns.Add("HostName")
         DependencyData.Columns.Add("OperatingSystem")
@@ -677,9 +670,8 @@ Public Class Discovery
         Dim AgentFolder As String = GlobalSettings.AgentFolder
 
         Dim Hosts, AccountDiscoveryData, AccountDiscoveryResults As New Data.DataTable
-        Dim InbuiltAccountTypes As New Data.DataTable
+        Dim InbuiltAccountTypes As Data.DataTable
 
-        Hosts = New Data.DataTable
         Hosts.Columns.Add("HostID").DataType = GetType(Integer)
         Hosts.Columns.Add("HostName")
         Hosts.Columns.Add("OperatingSystem")
@@ -687,9 +679,6 @@ Public Class Discovery
         Hosts.Columns.Add("SQLInstanceName")
         Hosts.Columns.Add("RemoteConnectionPortNumber")
 
-        AccountDiscoveryData = New Data.DataTable
-
-        AccountDiscoveryData = New Data.DataTable
         AccountDiscoveryData.Columns.Add("HostID")
         AccountDiscoveryData.Columns.Add("HostName")
         AccountDiscoveryData.Columns.Add("OperatingSystem")
@@ -699,7 +688,6 @@ Public Class Discovery
         AccountDiscoveryData.Columns.Add("NewDescription")
         AccountDiscoveryData.Columns.Add("Results")
 
-        AccountDiscoveryResults = New Data.DataTable
         AccountDiscoveryResults.Columns.Add("HostID")
         AccountDiscoveryResults.Columns.Add("HostName")
         AccountDiscoveryResults.Columns.Add("OperatingSystem")
@@ -953,7 +941,6 @@ Public Class Discovery
         'Set up table for containing the Hosts to potentially be processed
         Dim AccountDiscoveryData As New Data.DataTable
 
-        AccountDiscoveryData = New Data.DataTable
         AccountDiscoveryData.Columns.Add("HostID")
         AccountDiscoveryData.Columns.Add("HostName")
         AccountDiscoveryData.Columns.Add("OperatingSystem")
@@ -1025,13 +1012,11 @@ Public Class Discovery
 
         Dim Hosts, DiscoveryResults As New Data.DataTable
 
-        Hosts = New Data.DataTable
         Hosts.Columns.Add("HostName")
         Hosts.Columns.Add("OperatingSystem")
         Hosts.Columns.Add("Tag")
         Hosts.Columns.Add("HostType")
 
-        DiscoveryResults = New Data.DataTable
         DiscoveryResults.Columns.Add("HostName")
         DiscoveryResults.Columns.Add("OperatingSystem")
         DiscoveryResults.Columns.Add("Tag")
@@ -1162,14 +1147,12 @@ Public Class Discovery
 
         Dim DiscoveryResults As New Data.DataTable
 
-        DiscoveryResults = New Data.DataTable
         DiscoveryResults.Columns.Add("HostName")
         DiscoveryResults.Columns.Add("OperatingSystem")
         DiscoveryResults.Columns.Add("Tag")
         DiscoveryResults.Columns.Add("HostType")
 
-        Dim validOS As New Data.DataTable
-        validOS = QueryWindowsLinuxOperatingSystems()
+        Dim validOS As Data.DataTable = QueryWindowsLinuxOperatingSystems()
 
         Dim hostName As String = ""
         Dim operatingSystem As String = ""

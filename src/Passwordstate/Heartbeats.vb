@@ -26,7 +26,6 @@ Public Class Heartbeats
 
         ' Data Table to hold the Account Heartbeat Results
         Dim dt_Results As DataTable = New DataTable
-        dt_Results = New DataTable
         ' PasswordID and PasswordListID are typed Integer, so Rows.Add converts the string values
         ' passed in. A non-numeric ID throws, and the outer Catch abandons the whole run.
         dt_Results.Columns.Add("PasswordID").DataType = GetType(Integer)
@@ -40,8 +39,7 @@ Public Class Heartbeats
         dt_Results.Columns.Add("AccountType")
         dt_Results.Columns.Add("UnknownError")
 
-        Dim dt_ValidationScripts As DataTable = New DataTable
-        dt_ValidationScripts = Common.QueryValidationScripts()
+        Dim dt_ValidationScripts As DataTable = Common.QueryValidationScripts()
 
         ' Timing starts before the fetch, so the reported elapsed time covers the GET, every
         ' script run and the one-second wait.
@@ -294,7 +292,6 @@ Public Class Heartbeats
 
         ' Data Table to hold the Host Heartbeat Results
         Dim dt_Results As DataTable = New DataTable
-        dt_Results = New DataTable
         ' HostID is typed Integer. A non-numeric value makes Rows.Add throw, which ends the whole
         ' run in the Catch.
         dt_Results.Columns.Add("HostID").DataType = GetType(Integer)

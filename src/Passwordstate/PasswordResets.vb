@@ -32,7 +32,6 @@ Public Class PasswordResets
 
 
         ' Setup ResetTasksDataTable - ResetTasks and HostIDs, for each PasswordID  and ScriptID..
-        ResetTasksDataTable = New DataTable
         ResetTasksDataTable.Columns.Add("ResetTaskQueueID").DataType = GetType(System.Int32)
         ResetTasksDataTable.Columns.Add("QueuedAt").DataType = GetType(System.DateTime)
         ResetTasksDataTable.Columns.Add("PasswordID").DataType = GetType(System.Int32)
@@ -87,13 +86,11 @@ Public Class PasswordResets
         ResetTasksDataTable.Columns.Add("Template")
 
         ' Setup Scripts DataTable - so that later we can update the PasswordResetTasksDataTable with scripts for each PasswordID where the ScriptName is required as well 
-        ScriptsDataTable = New DataTable
         ScriptsDataTable.Columns.Add("ScriptID").DataType = GetType(System.Int32)
         ScriptsDataTable.Columns.Add("ScriptName")
         ScriptsDataTable.Columns.Add("Script")
 
         ' Setup Dependencies DataTable - so that later we can update the dependencies with scripts for each PasswordID where the ScriptName is required as well 
-        DependenciesDataTable = New DataTable
         DependenciesDataTable.Columns.Add("TaskID").DataType = GetType(System.Int32)
         DependenciesDataTable.Columns.Add("DependencyType")
         DependenciesDataTable.Columns.Add("DependencyName")
@@ -244,20 +241,6 @@ Public Class PasswordResets
                         End If
 
                         ' Now we need to process the ResetTasksDataTable and start resetting the passwords
-                        ResetResultsDataTable = New DataTable
-                        ResetResultsDataTable.Columns.Add("ResetTaskQueueID").DataType = GetType(System.Int32)
-                        ResetResultsDataTable.Columns.Add("ExecutionTime")
-                        ResetResultsDataTable.Columns.Add("Outcome")
-                        ResetResultsDataTable.Columns.Add("ScriptName")      ' Used for display purposes only in the API result set
-                        ResetResultsDataTable.Columns.Add("ScriptResults")
-                        ResetResultsDataTable.Columns.Add("HostID")
-                        ResetResultsDataTable.Columns.Add("HostName")
-                        ResetResultsDataTable.Columns.Add("TaskID")          ' This field is the primary key for the Queue table we track Dependencies against
-                        ResetResultsDataTable.Columns.Add("Dependency")      ' If this is true then this is a dependency and not the direct account being reset 
-                        ResetResultsDataTable.Columns.Add("DependencyType")  ' For reporting purposes only
-                        ResetResultsDataTable.Columns.Add("DependencyName")  ' For reporting purposes only
-                        ResetResultsDataTable.Columns.Add("DependencyCount") ' For reporting purposes only
-
                         ResetResultsDataTable = ProcessPendingResetTasksStage2(ResetTasksDataTable, DependenciesDataTable)
 
                         Common.AddLogging("PasswordResets", "Finished processing Password Resets for " + ResetsCount.ToString + " different accounts. Results will now be sent back to the API.")
