@@ -47,7 +47,7 @@ Public Class PasswordstateAgent
 
     End Sub
 
-    Private Sub Initialise_Timer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Initialise_Timer.Elapsed
+    Private Sub Initialise_Timer_Elapsed(ByVal sender As Object, ByVal e As EventArgs) Handles Initialise_Timer.Elapsed
 
         Try
             InitialiseService()

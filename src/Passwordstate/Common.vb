@@ -422,8 +422,8 @@ Public Class Common
             sqlCmd = "SELECT * "
             sqlCmd = sqlCmd & "FROM [HostDiscoveryResults] "
 
-            Dim db_command_TaskQueue As New SQLiteCommand(sqlCmd, db)
-            Dim db_reader_HostDiscoveryResults As SQLiteDataReader = db_command_TaskQueue.ExecuteReader()
+            Dim db_command_HostDiscoveryResults As New SQLiteCommand(sqlCmd, db)
+            Dim db_reader_HostDiscoveryResults As SQLiteDataReader = db_command_HostDiscoveryResults.ExecuteReader()
 
             If db_reader_HostDiscoveryResults.HasRows Then
                 While db_reader_HostDiscoveryResults.Read()
@@ -432,7 +432,7 @@ Public Class Common
                 End While
             End If
             db_reader_HostDiscoveryResults.Dispose()
-            db_command_TaskQueue.Dispose()
+            db_command_HostDiscoveryResults.Dispose()
 
             db.Dispose()
         End Using
@@ -611,13 +611,13 @@ Public Class Common
     Public Shared Function QueryExistingHosts(DiscoveryJobID As Integer) As DataTable
         Dim sqlCmd As String = ""
 
-        Dim OperatingSystems As DataTable = New DataTable
+        Dim ExistingHosts As DataTable = New DataTable
 
-        OperatingSystems.Columns.Add("HostID")
-        OperatingSystems.Columns.Add("HostName")
-        OperatingSystems.Columns.Add("OperatingSystem")
-        OperatingSystems.Columns.Add("Tag")
-        OperatingSystems.Columns.Add("DiscoveryJobID")
+        ExistingHosts.Columns.Add("HostID")
+        ExistingHosts.Columns.Add("HostName")
+        ExistingHosts.Columns.Add("OperatingSystem")
+        ExistingHosts.Columns.Add("Tag")
+        ExistingHosts.Columns.Add("DiscoveryJobID")
 
         Using db As New SQLiteConnection("data source=" & GlobalSettings.AgentFolder & "\App_Data\PasswordstateAgent.db")
             db.Open()
@@ -625,24 +625,24 @@ Public Class Common
             sqlCmd = "SELECT HostID, HostName, OperatingSystem, Tag, DiscoveryJobID "
             sqlCmd = sqlCmd & "FROM [Hosts] "
 
-            Dim db_command_OperatingSystems As New SQLiteCommand(sqlCmd, db)
-            db_command_OperatingSystems.Parameters.AddWithValue("DiscoveryJobID", DiscoveryJobID)
-            Dim db_reader_OperatingSystems As SQLiteDataReader = db_command_OperatingSystems.ExecuteReader()
+            Dim db_command_Hosts As New SQLiteCommand(sqlCmd, db)
+            db_command_Hosts.Parameters.AddWithValue("DiscoveryJobID", DiscoveryJobID)
+            Dim db_reader_Hosts As SQLiteDataReader = db_command_Hosts.ExecuteReader()
 
-            If db_reader_OperatingSystems.HasRows Then
-                While db_reader_OperatingSystems.Read()
-                    OperatingSystems.Rows.Add(db_reader_OperatingSystems("HostID"), db_reader_OperatingSystems("HostName").ToString, db_reader_OperatingSystems("OperatingSystem").ToString, db_reader_OperatingSystems("Tag").ToString, db_reader_OperatingSystems("DiscoveryJobID").ToString)
+            If db_reader_Hosts.HasRows Then
+                While db_reader_Hosts.Read()
+                    ExistingHosts.Rows.Add(db_reader_Hosts("HostID"), db_reader_Hosts("HostName").ToString, db_reader_Hosts("OperatingSystem").ToString, db_reader_Hosts("Tag").ToString, db_reader_Hosts("DiscoveryJobID").ToString)
                 End While
-                db_reader_OperatingSystems.Dispose()
-                db_command_OperatingSystems.Dispose()
+                db_reader_Hosts.Dispose()
+                db_command_Hosts.Dispose()
             End If
         End Using
 
         ' AcceptChanges marks every loaded row Unchanged, so later edits, additions and deletions
         ' on this table are tracked against the database contents.
-        OperatingSystems.AcceptChanges()
+        ExistingHosts.AcceptChanges()
 
-        Return OperatingSystems
+        Return ExistingHosts
     End Function
 
     Public Shared Function QueryWindowsLinuxOperatingSystems() As DataTable

@@ -131,12 +131,12 @@ Namespace Passwordstate
                     ' split off as bytes, which no text encoding may alter.
                     Dim tempIV As Byte() = myByte.Skip(myByte.Length - 32).ToArray()
 
-                    Dim myByte2 As Byte() = myByte.Take(myByte.Length - 32).ToArray()
+                    Dim cipherText As Byte() = myByte.Take(myByte.Length - 32).ToArray()
 
                     myenc.Key = EncryptionKey
                     myenc.IV = tempIV
 
-                    DecryptedString = decryptStringFromBytes_AES(myByte2, myenc.Key, myenc.IV)
+                    DecryptedString = decryptStringFromBytes_AES(cipherText, myenc.Key, myenc.IV)
 
                     myenc.Dispose()
                     myenc = Nothing

@@ -64,18 +64,18 @@ Public Class Heartbeats
             If response.StatusCode = HttpStatusCode.OK Then
                 ' The body is a hex string of AES ciphertext. It is decoded to bytes, decrypted to
                 ' JSON and read as a DataTable. Posting the results reverses these steps.
-                Dim dt_PasswordResets As DataTable = Newtonsoft.Json.JsonConvert.DeserializeObject(Of DataTable)(Crypto.AES_Decrypt(Crypto.ToHexBytes(response.Content.ReadAsStringAsync().Result)))
-                NumberOfAccounts = dt_PasswordResets.Rows.Count()
+                Dim dt_Accounts As DataTable = Newtonsoft.Json.JsonConvert.DeserializeObject(Of DataTable)(Crypto.AES_Decrypt(Crypto.ToHexBytes(response.Content.ReadAsStringAsync().Result)))
+                NumberOfAccounts = dt_Accounts.Rows.Count()
 
                 ' If Account Heartbeats were returned
-                If dt_PasswordResets.Rows.Count > 0 Then
+                If dt_Accounts.Rows.Count > 0 Then
 
                     Common.AddLogging("Heartbeat", "Started processing Account Heartbeats for " & NumberOfAccounts.ToString() & " different accounts.")
 
                     Dim ValidationScript As String = ""
 
                     ' For each Entry returned from the API, check the password now
-                    For Each dr As DataRow In dt_PasswordResets.Rows
+                    For Each dr As DataRow In dt_Accounts.Rows
 
                         ' Get the Validation Script
                         ValidationScript = ReturnValidationScript(dt_ValidationScripts, dr("ScriptID"))
@@ -242,7 +242,7 @@ Public Class Heartbeats
 
                 response.Dispose()
                 client.Dispose()
-                dt_PasswordResets.Dispose()
+                dt_Accounts.Dispose()
                 dt_ValidationScripts.Dispose()
 
                 Common.AddLogging("Heartbeat", "Finished querying for scheduled Account Heartbeats.")
