@@ -287,16 +287,16 @@ Public Class Discovery
                     adTitle = Title.Replace("[UserName]", AccountName).Replace("[DomainNetBIOS]", ADDomainNetBIOS).Replace("[DomainFQDN]", FQDN)
                     adDescription = Description.Replace("[UserName]", AccountName).Replace("[DomainNetBIOS]", ADDomainNetBIOS).Replace("[DomainFQDN]", FQDN)
 
-                    Dim t As String = ""
+                    Dim PasswordListPath As String = ""
                     ' This builds the display path of the Password List. With TreePath "\" and
                     ' list "Servers" it gives "\Servers"; with "\IT" it gives "\IT\Servers".
                     If TreePath = "\" Then
-                        t = TreePath & PasswordList
+                        PasswordListPath = TreePath & PasswordList
                     Else
-                        t = TreePath & "\" & PasswordList
+                        PasswordListPath = TreePath & "\" & PasswordList
                     End If
 
-                    Results.Rows.Add("0", "", "", AccountName, adTitle, AccountTypeID, adDescription, "New account found and added to the Password List " & t & ".")
+                    Results.Rows.Add("0", "", "", AccountName, adTitle, AccountTypeID, adDescription, "New account found and added to the Password List " & PasswordListPath & ".")
                 Next
                 adAccounts.Clear()
                 adAccounts.Dispose()
@@ -547,61 +547,61 @@ Public Class Discovery
                 End If
 
                 If AccountType = "" Then
-                    Dim a As String = ""
+                    Dim ShortHostName As String = ""
                     If HostName.Contains(".") Then
-                        a = HostName.Split(".")(0)
+                        ShortHostName = HostName.Split(".")(0)
                     Else
-                        a = HostName
+                        ShortHostName = HostName
                     End If
                     If AccountName.Contains("\") Then
-                        Dim b As String() = AccountName.Split("\")
-                        If a.ToString.ToLower = b(0).ToString.ToLower Then
+                        Dim AccountNameParts As String() = AccountName.Split("\")
+                        If ShortHostName.ToString.ToLower = AccountNameParts(0).ToString.ToLower Then
                             AccountType = "Windows"
                             MiscAccountReturnedInResults = True
                             AccountTypeID = WindowsAccountTypeID
                             ValidationScriptID = WindowsValidationScriptID
-                            AccountName = b(1).ToString
+                            AccountName = AccountNameParts(1).ToString
                         End If
                     End If
                 End If
 
                 If AccountType = "" AndAlso AccountName.Contains("@") Then
                     MiscAccountReturnedInResults = True
-                    Dim b As String() = AccountName.Split("@")
-                    If b(1).ToString.ToLower = FQDN.ToLower Then
+                    Dim AccountNameParts As String() = AccountName.Split("@")
+                    If AccountNameParts(1).ToString.ToLower = FQDN.ToLower Then
                         AccountType = "Active Directory"
                         AccountTypeID = ADAccountTypeID
                         ValidationScriptID = ADValidationScriptID
-                        AccountName = b(0).ToString
+                        AccountName = AccountNameParts(0).ToString
                     End If
                 End If
 
                 If AccountType = "" AndAlso AccountName.Contains("\") Then
                     MiscAccountReturnedInResults = True
-                    Dim b As String() = AccountName.Split("\")
-                    If b(0).ToString.ToLower = ADDomainNetBIOS.ToLower Then
+                    Dim AccountNameParts As String() = AccountName.Split("\")
+                    If AccountNameParts(0).ToString.ToLower = ADDomainNetBIOS.ToLower Then
                         AccountType = "Active Directory"
                         AccountTypeID = ADAccountTypeID
                         ValidationScriptID = ADValidationScriptID
-                        AccountName = b(1).ToString
+                        AccountName = AccountNameParts(1).ToString
                     End If
 
-                    If AccountType = "" AndAlso b(0).ToString.ToLower = FQDN.ToLower Then
+                    If AccountType = "" AndAlso AccountNameParts(0).ToString.ToLower = FQDN.ToLower Then
                         AccountType = "Active Directory"
                         AccountTypeID = ADAccountTypeID
                         ValidationScriptID = ADValidationScriptID
-                        AccountName = b(1).ToString
+                        AccountName = AccountNameParts(1).ToString
                     End If
                 End If
 
                 If AccountType = "" Then
                     If HostName.ToUpper = HostName.ToLower AndAlso AccountName.Contains("\") Then
-                        Dim b As String() = AccountName.Split("\")
+                        Dim AccountNameParts As String() = AccountName.Split("\")
                         AccountType = "Windows"
                         MiscAccountReturnedInResults = True
                         AccountTypeID = WindowsAccountTypeID
                         ValidationScriptID = WindowsValidationScriptID
-                        AccountName = b(1).ToString
+                        AccountName = AccountNameParts(1).ToString
                     End If
                 End If
 
@@ -611,9 +611,9 @@ Public Class Discovery
                 ' name but no account type is added. Its UserName is filled, so the caller keeps
                 ' it.
                 If Not MiscAccountReturnedInResults And AccountType = "" And dr("DependencyType").ToString = "Scheduled Task" And (OperatingSystem = "Windows Server 2016" Or OperatingSystem = "Windows 10") Then
-                    Dim t As String = ""
-                    t = "An account called '" & AccountName & "' was found for the Dependency Type of '" & dr("DependencyType").ToString & "' and Dependency Name called '" & dr("DependencyName").ToString & "', but it could not be determined if the account was a Domain or Local account. Please refer to KB Article in User Manual called 'Unknown Windows Dependency Accounts Discovered'."
-                    DependencyData.Rows.Add(HostID, HostName, "", AccountName, "", "", "", "", "", "", "", t)
+                    Dim UnknownAccountMessage As String = ""
+                    UnknownAccountMessage = "An account called '" & AccountName & "' was found for the Dependency Type of '" & dr("DependencyType").ToString & "' and Dependency Name called '" & dr("DependencyName").ToString & "', but it could not be determined if the account was a Domain or Local account. Please refer to KB Article in User Manual called 'Unknown Windows Dependency Accounts Discovered'."
+                    DependencyData.Rows.Add(HostID, HostName, "", AccountName, "", "", "", "", "", "", "", UnknownAccountMessage)
                 End If
 
                 If AccountType <> "" Then
@@ -630,17 +630,17 @@ Public Class Discovery
                         adDescription = adDescription.Replace("[DomainOrHostDescription]", "Local Windows")
                     End If
 
-                    Dim t As String = ""
+                    Dim PasswordListPath As String = ""
                     If TreePath = "\" Then
-                        t = TreePath & PasswordList
+                        PasswordListPath = TreePath & PasswordList
                     Else
-                        t = TreePath & "\" & PasswordList
+                        PasswordListPath = TreePath & "\" & PasswordList
                     End If
 
                     ' Accounts whose script row has no DependencyType are dropped even when they
                     ' were classified.
                     If Not dr("DependencyType").ToString = "" Then
-                        DependencyData.Rows.Add(HostID, HostName, OperatingSystem, AccountName, adTitle, adDescription, AccountType, AccountTypeID, ValidationScriptID, dr("DependencyType").ToString, dr("DependencyName").ToString, "New Dependency and domain account found, and added to Passwordstate in the Password List " & t & ". The appropriate Password Reset Script has also be associated with the new record.")
+                        DependencyData.Rows.Add(HostID, HostName, OperatingSystem, AccountName, adTitle, adDescription, AccountType, AccountTypeID, ValidationScriptID, dr("DependencyType").ToString, dr("DependencyName").ToString, "New Dependency and domain account found, and added to Passwordstate in the Password List " & PasswordListPath & ". The appropriate Password Reset Script has also be associated with the new record.")
                     End If
                 End If
                 ' The classification checks above all test AccountType = "", so it must be cleared
@@ -968,25 +968,25 @@ Public Class Discovery
         ElseIf Not output.ToString = "" Then
             Dim adAccounts As Data.DataTable = Newtonsoft.Json.JsonConvert.DeserializeObject(Of Data.DataTable)(output)
             For Each dr2 As Data.DataRow In adAccounts.Rows
-                Dim v As String = ""
+                Dim ShortHostName As String = ""
                 If HostName.ToUpper = HostName.ToLower Then
-                    v = HostName
+                    ShortHostName = HostName
                 Else
-                    v = HostName.Split(".")(0)
+                    ShortHostName = HostName.Split(".")(0)
                 End If
 
-                adTitle = Title.Replace("[UserName]", dr2("UserName").ToString).Replace("[HostName]", v)
+                adTitle = Title.Replace("[UserName]", dr2("UserName").ToString).Replace("[HostName]", ShortHostName)
                 ' The description keeps the full host name, unlike the title.
                 adDescription = Description.Replace("[UserName]", dr2("UserName").ToString).Replace("[HostName]", HostName)
 
-                Dim t As String = ""
+                Dim PasswordListPath As String = ""
                 If TreePath = "\" Then
-                    t = TreePath & PasswordList
+                    PasswordListPath = TreePath & PasswordList
                 Else
-                    t = TreePath & "\" & PasswordList
+                    PasswordListPath = TreePath & "\" & PasswordList
                 End If
 
-                AccountDiscoveryData.Rows.Add(HostID, HostName, OperatingSystem, dr2("UserName").ToString, adTitle, AccountTypeID, adDescription, "New account found and added to the Password List " & t & ". The appropriate Password Reset Script has also be associated with this record.")
+                AccountDiscoveryData.Rows.Add(HostID, HostName, OperatingSystem, dr2("UserName").ToString, adTitle, AccountTypeID, adDescription, "New account found and added to the Password List " & PasswordListPath & ". The appropriate Password Reset Script has also be associated with this record.")
             Next
         End If
 
@@ -1175,26 +1175,26 @@ Public Class Discovery
         End If
 
         Using rootEntry As New System.DirectoryServices.DirectoryEntry(path, PrivilegedAccountUserName, PrivilegedAccountPassword, AuthenticationType)
-            Using rootCollection As New System.DirectoryServices.DirectorySearcher(rootEntry)
+            Using rootSearcher As New System.DirectoryServices.DirectorySearcher(rootEntry)
                 ' A SizeLimit of 0 with a PageSize makes the searcher page through results 1000 at
                 ' a time. OUs holding more computers than the server returns in one query
                 ' therefore still come back in full.
-                rootCollection.SizeLimit = 0
-                rootCollection.PageSize = 1000
+                rootSearcher.SizeLimit = 0
+                rootSearcher.PageSize = 1000
                 ' Only the exact string "False" limits the search to the OU's direct children. Any
                 ' other value, including "", searches the whole subtree.
                 If RecurseChildOUs = "False" Then
-                    rootCollection.SearchScope = System.DirectoryServices.SearchScope.OneLevel
+                    rootSearcher.SearchScope = System.DirectoryServices.SearchScope.OneLevel
                 Else
-                    rootCollection.SearchScope = System.DirectoryServices.SearchScope.Subtree
+                    rootSearcher.SearchScope = System.DirectoryServices.SearchScope.Subtree
                 End If
 
                 ' The filter returns computer objects that have an operatingSystem value. The LDAP
                 ' bitwise-AND matching rule excludes those with the disabled bit (2) set in
                 ' userAccountControl.
-                rootCollection.Filter = "(&(objectClass=computer)(operatingSystem=*)(!(userAccountControl:1.2.840.113556.1.4.803:=2)))"
+                rootSearcher.Filter = "(&(objectClass=computer)(operatingSystem=*)(!(userAccountControl:1.2.840.113556.1.4.803:=2)))"
 
-                Using rootResults As System.DirectoryServices.SearchResultCollection = rootCollection.FindAll()
+                Using rootResults As System.DirectoryServices.SearchResultCollection = rootSearcher.FindAll()
                     For Each result As Object In rootResults
                         validLastLogon = True
 
