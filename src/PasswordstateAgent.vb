@@ -511,9 +511,9 @@ Public Class PasswordstateAgent
         Dim oReader As New StreamReader(gatewayConfigFile)
 
         While oReader.Peek() >= 0
-            Dim RecordingFolderFound As String = oReader.ReadLine().ToString().ToLower()
-            If RecordingFolderFound.Contains("recdir =") Then
-                GatewayRecordingsFolder = RecordingFolderFound.Replace("\\", "\")
+            Dim GatewayConfigLine As String = oReader.ReadLine().ToString().ToLower()
+            If GatewayConfigLine.Contains("recdir =") Then
+                GatewayRecordingsFolder = GatewayConfigLine.Replace("\\", "\")
                 GatewayRecordingsFolder = GatewayRecordingsFolder.Replace("recdir =", "").Trim()
             End If
         End While
@@ -560,10 +560,10 @@ Public Class PasswordstateAgent
 
             ' Delete Log Files
             For Each LogFile As String In Directory.GetFiles(GlobalSettings.AgentFolder + "\logs\")
-                Dim dtDate As FileInfo = New FileInfo(LogFile)
+                Dim LogFileInfo As FileInfo = New FileInfo(LogFile)
 
-                If dtDate.LastWriteTime < (DateTime.Now.AddDays(-14)) Then
-                    dtDate.Delete()
+                If LogFileInfo.LastWriteTime < (DateTime.Now.AddDays(-14)) Then
+                    LogFileInfo.Delete()
                 End If
             Next
 
